@@ -89,7 +89,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 		End Try
 		Return RetVal
 	End Function
-	Public Overrides Function executeFunction(ByVal AcadDoc As Document) As Boolean
+	Public Overrides Function executeFunction(Optional ByVal AcadDoc As Document = Nothing) As Boolean
 		Dim RetVal As Boolean = True
 		'-----
 
