@@ -312,15 +312,16 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                             ' Schwechat and Lobau sources share this call;
                             ' transferModelspace_toGKM34 picks the reference points from
                             ' pCSCurrent.
-                            transferModelspace_toGKM34(DBDest, TRDest)
+                            PrevError = transferModelspace_toGKM34(DBDest, TRDest)
                         ElseIf CSCurrent.ToUpper Like "ELVONIA-LOBAU*" AndAlso pCSDestination.ToUpper = "GK-M34 (M)" Then
-                            transferModelspace_toGKM34(DBDest, TRDest)
+                            PrevError = transferModelspace_toGKM34(DBDest, TRDest)
                         ElseIf CSCurrent.ToUpper Like "BURGHAUSEN*" AndAlso pCSDestination.ToUpper = "DHDN/3 GK ZONE 4" Then
-                            transferModelspace_toDHDN3GKZone4(DBDest, TRDest)
+                            PrevError = transferModelspace_toDHDN3GKZone4(DBDest, TRDest)
                         ElseIf pCSCurrent.ToUpper = "GK-M34 (M)" AndAlso pCSDestination.ToUpper Like "ELVONIA-SCHWECHAT-*" Then
-                            transferModelspace_toSchwechatWest(DBDest, TRDest)
+                            ' Picks the West or Ost reference points from pCSDestination.
+                            PrevError = transferModelspace_toSchwechatWest(DBDest, TRDest)
                         ElseIf pCSCurrent.ToUpper = "GK-M34 (M)" AndAlso pCSDestination.ToUpper Like "ELVONIA-LOBAU*" Then
-                            transferModelspace_toLobau(DBDest, TRDest)
+                            PrevError = transferModelspace_toLobau(DBDest, TRDest)
                         Else
                             If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                                 MessageAdd2("Transformation von " & pCSCurrent & " zu " & pCSDestination & " noch nicht unterstützt, bitte Ingenieur Studio ALSAVEX kontaktieren.")
@@ -332,16 +333,18 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                         End If
 
 
-                        ' Commits the destination edits before SaveAs, so the saved file contains
-                        ' the transformed copy.
-                        TRDest.Commit()
-                        TRDest.Dispose()
-                        TRDest = Nothing
+                        ' Only a transformed copy is committed and saved. The commit comes before
+                        ' SaveAs, so the saved file contains the transformed copy.
+                        If PrevError Then
+                            TRDest.Commit()
+                            TRDest.Dispose()
+                            TRDest = Nothing
 
 
-                        'Save the Part as DWG file
-                        DBDest.SaveAs(DestFile, DwgVersion.Current)
-                        DBDest.CloseInput(True)
+                            'Save the Part as DWG file
+                            DBDest.SaveAs(DestFile, DwgVersion.Current)
+                            DBDest.CloseInput(True)
+                        End If
 
                     Else
                         'failed to select anything
@@ -482,10 +485,19 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
         Dim MatrixRotate As New Matrix3d
 
         Dim FromP As New Point3d(12004.0417564277, 333816.730420314, 0.0)
-        Dim ToP As New Point3d(12004.0417564277 + 461.745630614342, 333816.730420314 - 132.636817101119, 0.0)
+        Dim ToP As New Point3d(4560578, 5339804, 0.0)
         MatrixDispl = Matrix3d.Displacement(FromP.GetVectorTo(ToP)).Inverse
 
         MatrixRotate = Matrix3d.Rotation(-10.57479268 * (Math.PI / 180.0), New Vector3d(0, 0, 1), ToP).Inverse
+
+        ' The inverse of the forward transform in transferModelspace_toGKM34, so the Ost destination
+        ' takes the reference points and rotation of that function's Ost branch.
+        If pCSDestination.ToUpper.Contains("SCHWECHAT-EAST") OrElse pCSDestination.ToUpper.Contains("SCHWECHAT-OST") Then
+            FromP = New Point3d(11621.9840372637, 334671.315508356, 0.0)
+            ToP = New Point3d(4561276.52, 5339843.61, 0.0)
+            MatrixDispl = Matrix3d.Displacement(FromP.GetVectorTo(ToP)).Inverse
+            MatrixRotate = Matrix3d.Rotation(-19.3089768397 * (Math.PI / 180.0), New Vector3d(0, 0, 1), ToP).Inverse
+        End If
 
         Dim MS1 As BlockTableRecord = getModelSpace(TrAct, DB, OpenMode.ForRead)
 
@@ -848,7 +860,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
     <DisplayName("File overwrite")> _
      <Description("If the file already exists, should it be overwritten automatically?" & vbNewLine & "Definiert, ob eine beretits vorhandene Datei überschrieben werden soll.")> _
      <Category("Function-Details")> _
-    <Editor(GetType(FileSelectTypeEditor_DWG_CREATE), GetType(System.Drawing.Design.UITypeEditor))>
+    <Editor(GetType(System.Drawing.Design.UITypeEditor), GetType(System.Drawing.Design.UITypeEditor))>
     Public Property DestFileOverwrite As Boolean
         Get
             Return pDestFileOverwrite

@@ -125,7 +125,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 							_AcadDB.CloseInput(True)
 							_AcadDBTrans = _AcadDB.TransactionManager.StartTransaction
 							' The xrefs are resolved first, so a missing file shows up as a graph
-							' node without a Database.
+							' node with the status FileNotFound.
 							_AcadDB.ResolveXrefs(False, False)
 							Dim xGraph As XrefGraph = _AcadDB.GetHostDwgXrefGraph(True)
 							Dim ObjIdCol As New ObjectIdCollection
@@ -133,9 +133,9 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 							'Loop over all xrefs in drawing (all nodes are checked, so the whole tree is scanned)
 							For iNode As Integer = 0 To xGraph.NumNodes - 1
 								Dim xGraphNode As XrefGraphNode = xGraph.GetXrefNode(iNode)
-								' Nodes that resolved, including the host drawing itself, have a
-								' Database and are left alone. Only unresolved nodes are relinked.
-								If xGraphNode.Database Is Nothing Then
+								' Only nodes whose file is not found are relinked. Resolved, unloaded
+								' and unreferenced xrefs and the host drawing itself are left alone.
+								If xGraphNode.XrefStatus = XrefStatus.FileNotFound Then
 									Debug.Print("NOT SOLVED: " & xGraph.GetXrefNode(iNode).Name)
 									'XREF is missing, search for newer version
 									Dim NAME As String = xGraph.GetXrefNode(iNode).Name
@@ -150,9 +150,10 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 									Dim NewFileFilter As String = Left(NAME, 16) & "??" & Mid(NAME, 19) & ".dwg"
 									Dim files As ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(DirName, _
 																															 Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, NewFileFilter)
-									' If a missing xref has no candidate file in the folder, it
-									' stays as it is and does not count toward XRefsFound.
-									If Not files Is Nothing AndAlso files.Count > 0 Then
+									' If a missing xref has no candidate file of a higher revision
+									' in the folder, it stays as it is and does not count toward
+									' XRefsFound.
+									If Not files Is Nothing AndAlso files.Count > 0 AndAlso files.Max(Function(F) IO.Path.GetFileNameWithoutExtension(F).ToUpper) > NAME.ToUpper Then
 										Dim NewFileName_W_PATH As String = ""
 										If files.Count = 1 Then
 											NewFileName_W_PATH = files(0)
@@ -234,7 +235,10 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 								_AcadDBTrans = Nothing
 
 								'(2016 needs "long file_name"-File (even in an 8.3-TEMP-directory?) so save as TEMP-file and copy back)
-								Dim FileName_TEMP = My.Computer.FileSystem.GetTempFileName & ".dwg"
+								' GetTempFileName itself creates the empty file FileName_TEMPBASE, so it
+								' is deleted along with the .dwg copy.
+								Dim FileName_TEMPBASE As String = My.Computer.FileSystem.GetTempFileName
+								Dim FileName_TEMP = FileName_TEMPBASE & ".dwg"
 								_AcadDB.SaveAs(FileName_TEMP, DwgVersion.AC1032)
 								' The database was opened with NoShare and holds a lock on ItemX.
 								' It must be disposed before CopyFile can overwrite the master
@@ -243,6 +247,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 								_AcadDB = Nothing
 								My.Computer.FileSystem.CopyFile(FileName_TEMP, ItemX, True)
 								My.Computer.FileSystem.DeleteFile(FileName_TEMP)
+								My.Computer.FileSystem.DeleteFile(FileName_TEMPBASE)
 
 							End If
 						Catch exVB As Exception

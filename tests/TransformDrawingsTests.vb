@@ -32,7 +32,8 @@ Public Class TransformDrawingsTests
     <InlineData("transferModelspace_toGKM34", "ELVONIA-Lobau (m)", "GK-M34 (m)", 9870.668621, 336334.893728, 12370.668621, 336334.893728, True)>
     <InlineData("transferModelspace_toGKM34", "Burghausen (m)", "GK-M34 (m)", 1.0, 2.0, 1.0, 2.0, False)>
     <InlineData("transferModelspace_toDHDN3GKZone4", "Burghausen (mm)", "DHDN/3 GK Zone 4", 2263275.0, 1324563.0, 4563017.962, 5339555.453, True)>
-    <InlineData("transferModelspace_toSchwechatWest", "GK-M34 (m)", "ELVONIA-Schwechat-West (mm)", 12465.787387042042, 333684.093603212881, 12004041.7564277, 333816730.420314, True)>
+    <InlineData("transferModelspace_toSchwechatWest", "GK-M34 (m)", "ELVONIA-Schwechat-West (mm)", 4560578.0, 5339804.0, 12004041.7564277, 333816730.420314, True)>
+    <InlineData("transferModelspace_toSchwechatWest", "GK-M34 (m)", "ELVONIA-Schwechat-Ost (m)", 4561276.52, 5339843.61, 11621.9840372637, 334671.315508356, True)>
     <InlineData("transferModelspace_toLobau", "GK-M34 (m)", "ELVONIA-Lobau (m)", 12370.668621, 336334.893728, 9870.668621, 336334.893728, True)>
     Public Sub TransferMovesTheReferencePointOntoItsPartner(ByVal func As String, ByVal csCurrent As String, ByVal csDestination As String,
                                                             ByVal fromX As Double, ByVal fromY As Double, ByVal toX As Double, ByVal toY As Double, ByVal supported As Boolean)

@@ -172,9 +172,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>An xref that no block reference uses stays unloaded, as in AutoCAD.</summary>
         Public Sub ResolveXrefs(ByVal useThreadEngine As Boolean, ByVal doNewOnly As Boolean)
             For Each btr As BlockTableRecord In Xrefs
-                LoadXref(btr, False)
+                If btr.GetBlockReferenceIds(True, True).Count > 0 Then LoadXref(btr, False)
             Next
         End Sub
 
@@ -189,7 +190,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim graph As New XrefGraph
             graph.Nodes.Add(New XrefGraphNode With {.Name = Path.GetFileNameWithoutExtension(Filename), .Database = Me})
             For Each btr As BlockTableRecord In Xrefs
-                graph.Nodes.Add(New XrefGraphNode With {.Name = btr.Name, .Database = btr.XrefDatabase, .BlockTableRecordId = btr.ObjectId})
+                Dim status As XrefStatus = If(btr.XrefDatabase IsNot Nothing, XrefStatus.Resolved,
+                    If(btr.GetBlockReferenceIds(True, True).Count = 0, XrefStatus.Unreferenced, XrefStatus.FileNotFound))
+                graph.Nodes.Add(New XrefGraphNode With {.Name = btr.Name, .Database = btr.XrefDatabase, .BlockTableRecordId = btr.ObjectId, .XrefStatus = status})
             Next
             Return graph
         End Function

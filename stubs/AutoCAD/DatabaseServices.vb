@@ -30,6 +30,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         LayerName = 8
         LayoutName = 410
     End Enum
+    Public Enum XrefStatus
+        NotAnXref = 0
+        Resolved = 1
+        Unloaded = 2
+        Unreferenced = 3
+        FileNotFound = 4
+        Unresolved = 5
+    End Enum
     Public Enum PathOption
         NoPath = 1
         RelativePath = 2
@@ -282,6 +290,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Property Name As String
         Public Property Database As Database
         Public Property BlockTableRecordId As ObjectId
+        Public Property XrefStatus As XrefStatus
     End Class
 
     Public Class XrefGraph
