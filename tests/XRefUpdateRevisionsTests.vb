@@ -54,9 +54,8 @@ Public Class XRefUpdateRevisionsTests
     Public Sub UnreferencedXrefWhoseFileExistsIsLeftAndTheMasterNotSaved()
         Write(X3 & ".dwg", "LAYER;WALLS;ON;THAWED")
         Dim Master As String() = {"BLOCK;" & X3 & ";.\" & X3 & ".dwg", TitleBlock("01"), Row(10), Row(20), Row(30), Row(40)}
-        Write("master.dwg", Master)
 
-        Assert.True(Run(Path.Combine(Folder, "master.dwg")))
+        Assert.True(Run(Write("master.dwg", Master)))
         Assert.Equal(Master, Records("master.dwg"))
     End Sub
 
