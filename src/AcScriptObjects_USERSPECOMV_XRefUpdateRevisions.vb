@@ -24,10 +24,10 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	Public Overrides ReadOnly Property AcScriptItemDescription As String
 		Get
 			If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-				Return AcScriptItemGroupName & ": " & Chr(13) & Chr(10) &
+				Return AcScriptItemGroupName & ": " & vbCrLf &
 				 "XRef-Versionsaktualisierung"
 			Else
-				Return AcScriptItemGroupName & ": " & Chr(13) & Chr(10) &
+				Return AcScriptItemGroupName & ": " & vbCrLf &
 				 "XRef-version refresh"
 			End If
 		End Get
@@ -56,10 +56,10 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 
 		If LanguageCodeShort.ToUpper.StartsWith("DE") Then
 			ItemDesc = "Diese Funktion geht durch Master-DWG und prüft, ob die XRef's alle als Datei existieren"
-			ItemDesc &= Chr(13) & Chr(10) & "Ist zu einem XRef die Datei nicht mehr vorhanden, wird nach einer Datei mit dem Namen der nächsten Versionsnummer gesucht und getauscht."
+			ItemDesc &= vbCrLf & "Ist zu einem XRef die Datei nicht mehr vorhanden, wird nach einer Datei mit dem Namen der nächsten Versionsnummer gesucht und getauscht."
 		Else
 			ItemDesc = "This function creates goes through master dwg-files, looks if there exists XRefs, if yes, if all XRef's exist."
-			ItemDesc &= Chr(13) & Chr(10) & "If a XRef is missing, it's searching for a file with a filename with a higher version number."
+			ItemDesc &= vbCrLf & "If a XRef is missing, it's searching for a file with a filename with a higher version number."
 		End If
 
 		Return ItemDesc
@@ -98,7 +98,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 			If Not pFileNamesMASTER Is Nothing AndAlso pFileNamesMASTER.Length > 0 Then
 				' CR is removed and the text is split on LF, so both CRLF and LF lists work. Blank
 				' lines are skipped below.
-				FileNames = pFileNamesMASTER.Replace(Chr(13), "").Split(Chr(10))
+				FileNames = pFileNamesMASTER.Replace(ControlChars.Cr, "").Split(ControlChars.Lf)
 			Else
 				If LanguageCodeShort.ToUpper.StartsWith("DE") Then
 					TORTERIOTools.MessageAdd2("Keine Dateien als Master-DWG's angegeben.", Nothing, TORTERIOTools.MsgTypes.All, False, Nothing)
@@ -511,7 +511,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	Private pXRefPathType As PathOption = PathOption.RelativePath
 	<System.ComponentModel.Browsable(True)>
 	<System.ComponentModel.DisplayName("Master DWG Files")>
-	<System.ComponentModel.Description("Name Of files that have XRefs And should be scanned/updated." & Chr(13) & Chr(10) & _
+	<System.ComponentModel.Description("Name Of files that have XRefs And should be scanned/updated." & vbCrLf & _
 	 "Dateinamen der Master-DWG's, die XRefs enthalten und zu aktualisieren sind.")>
 	<System.ComponentModel.Category("Function-Details")>
 	<System.ComponentModel.Editor(GetType(CBoxToolsCAD.CBoxTypeConverters.FTextEditor), GetType(System.Drawing.Design.UITypeEditor))>
@@ -525,7 +525,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	End Property
 	<System.ComponentModel.Browsable(True)>
 	<System.ComponentModel.DisplayName("Path-Types to save")>
-	<System.ComponentModel.Description("Defines if the paths of the changed files should be saved as 'absolute paths' or 'relative paths'." & Chr(13) & Chr(10) & _
+	<System.ComponentModel.Description("Defines if the paths of the changed files should be saved as 'absolute paths' or 'relative paths'." & vbCrLf & _
 	 "Gibt an, ob die geänderten Referenzen mit Pfadtyp 'absolut' oder 'relativ' gespeichert werden sollen.")>
 	<System.ComponentModel.Category("Function-Details")>
 	<System.ComponentModel.TypeConverter(GetType(CBoxToolsCAD.CBoxTypeConverters.AcXrefPathtypeConverter))>
@@ -551,7 +551,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	Private pRevBlockModificationText As String = ""
 	<System.ComponentModel.Browsable(True)>
 	<System.ComponentModel.DisplayName("Rev-Block: Type of Revision")>
-	<System.ComponentModel.Description("Revision-Block: Text to use for 'Type of Revision'." & Chr(13) & Chr(10) & _
+	<System.ComponentModel.Description("Revision-Block: Text to use for 'Type of Revision'." & vbCrLf & _
 	 "Revisionsblock: Text für 'Art der Änderung'")>
 	<System.ComponentModel.Category("Function-Details")>
 	Public Property RevBlockModificationText() As String
@@ -567,7 +567,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	Private pRevBlockDate As String = ""
 	<System.ComponentModel.Browsable(True)>
 	<System.ComponentModel.DisplayName("Rev-Block: Date of Revision")>
-	<System.ComponentModel.Description("Revision-Block: Date of Revision (DD.MM.YY)." & Chr(13) & Chr(10) & _
+	<System.ComponentModel.Description("Revision-Block: Date of Revision (DD.MM.YY)." & vbCrLf & _
 	 "Revisionsblock: Datum der Änderung (TT.MM.JJ)")>
 	<System.ComponentModel.Category("Function-Details")>
 	Public Property RevBlockDate() As String
@@ -583,7 +583,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	Private pRevBlockCreatorName As String = ""
 	<System.ComponentModel.Browsable(True)>
 	<System.ComponentModel.DisplayName("Rev-Block: Creator of Revision")>
-	<System.ComponentModel.Description("Revision-Block: Name of Creator" & Chr(13) & Chr(10) & _
+	<System.ComponentModel.Description("Revision-Block: Name of Creator" & vbCrLf & _
 	 "Revisionsblock: Name des Erstellers")>
 	<System.ComponentModel.Category("Function-Details")>
 	Public Property RevBlockCreatorName() As String
@@ -599,7 +599,7 @@ Public Class AcScriptObjects_USERSPECOMV_XRefUpdateRevisions
 	Private pRevBlockProved As String = ""
 	<System.ComponentModel.Browsable(True)>
 	<System.ComponentModel.DisplayName("Rev-Block: Revision proved by")>
-	<System.ComponentModel.Description("Revision-Block: Revision proved by" & Chr(13) & Chr(10) & _
+	<System.ComponentModel.Description("Revision-Block: Revision proved by" & vbCrLf & _
 	 "Revisionsblock: geprüft von")>
 	<System.ComponentModel.Category("Function-Details")>
 	Public Property RevBlockProved() As String
