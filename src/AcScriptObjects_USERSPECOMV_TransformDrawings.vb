@@ -52,7 +52,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
     End Property
 
     Public Overrides ReadOnly Property AcScriptItemGroupName As String
-        '!!! Change only in CBoxConstants.CBoxGroupName_USERSPEC
+        '!!! Change only in CBoxConstants.CBoxGroupName_USERSPECOMV
         Get
             Return CBoxToolsCAD.CBoxConstants.CBoxGroupName_USERSPECOMV(LanguageCodeAsInt)
         End Get
@@ -677,8 +677,6 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
         Private pValuesToShowDE() As String = {"GK-M34 (m)", "ELVONIA-Schwechat-West (m)", "ELVONIA-Schwechat-Ost (m)", "ELVONIA-Schwechat-West (mm)", "ELVONIA-Schwechat-Ost (mm)", "DHDN/3 GK Zone 4", "Burghausen (mm)", "Burghausen (m)", "ELVONIA-Lobau (mm)", "ELVONIA-Lobau (m)"}
         Private pValuesToShowEN() As String = {"GK-M34 (m)", "ELVONIA-Schwechat-West (m)", "ELVONIA-Schwechat-East (m)", "ELVONIA-Schwechat-West (mm)", "ELVONIA-Schwechat-East (mm)", "DHDN/3 GK Zone 4", "Burghausen (mm)", "Burghausen (m)", "ELVONIA-Lobau (mm)", "ELVONIA-Lobau (m)"}
 
-        Private pColl As Global.Microsoft.VisualBasic.Collection
-
         Public Overrides Function GetStandardValuesSupported(context As ITypeDescriptorContext) As Boolean
             Return True
         End Function
@@ -697,7 +695,6 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
         'ConvertFrom
         Public Overrides Function ConvertFrom(context As ITypeDescriptorContext, culture As System.Globalization.CultureInfo, value As Object) As Object
             Dim ActRes As String = ""
-            Dim InRange As Boolean = False
 
             Dim TempValuesToShowStr() As String = pValuesToShowEN
             If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -708,7 +705,6 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                 ' transformation.
                 If TempValuesToShowStr(I) = CStr(value) Then
                     ActRes = pValuesToUse(I)
-                    InRange = True
                     Exit For
                 End If
 
@@ -720,7 +716,6 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
         Public Overrides Function ConvertTo(context As ITypeDescriptorContext, culture As System.Globalization.CultureInfo, value As Object, destinationType As System.Type) As Object
 
             Dim ActRes As String = ""
-            Dim InRange As Boolean = False
 
             For I As Integer = pValuesToUse.GetLowerBound(0) To pValuesToUse.GetUpperBound(0)
 
@@ -731,7 +726,6 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                     Else
                         ActRes = pValuesToShowEN(I)
                     End If
-                    InRange = True
                     Exit For
                 End If
 
