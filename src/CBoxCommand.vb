@@ -1,4 +1,3 @@
-Imports System.Linq
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports AcadApp = Autodesk.AutoCAD.ApplicationServices.Application
