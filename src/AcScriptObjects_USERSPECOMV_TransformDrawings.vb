@@ -122,9 +122,8 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
     ' ''' is used to execute the task. 
     Public Overrides Function executeFunction(Optional ByVal AcadDoc As Document = Nothing) As Boolean
 
-        ' PrevError True means no error so far. Each failed check sets it to False, later steps
-        ' run only while it stays True, and it is returned as the success flag.
-        Dim PrevError As Boolean = True
+        ' Each failed check sets Success to False, and later steps run only while it stays True.
+        Dim Success As Boolean = True
 
         ' Nothing runs unless the module is activated for this assembly; otherwise a message is
         ' added and False is returned.
@@ -133,7 +132,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
             Dim DestTemplate As Boolean = False
             Dim DestFile As String = ""
 
-            If PrevError Then
+            If Success Then
                 ' An empty template name means a new default drawing. A name that does not exist
                 ' stops the function instead of falling back to a default drawing.
                 If String.IsNullOrEmpty(pDestTemplateFileName) Then
@@ -147,11 +146,11 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                         MessageAdd2("Template-File does not exist: " & pDestTemplateFileName)
                     End If
                     'False 
-                    PrevError = False
+                    Success = False
                 End If
             End If
 
-            If PrevError Then
+            If Success Then
                 If String.IsNullOrEmpty(pDestFilename.Trim) Then
                     If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                         MessageAdd2("Kein Zieldateiname angegeben")
@@ -159,14 +158,14 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                         MessageAdd2("No destination filename defined")
                     End If
                     'False 
-                    PrevError = False
+                    Success = False
                 Else
                     ' AcadDoc is used without a Nothing check, so callers must pass a document
                     ' even though the parameter is optional.
                     DestFile = convertFileName(pDestFilename, AcadDoc.Database, MsgTypes.Wrn_1 + MsgTypes.Err_2 + MsgTypes.Err_3)
                     If String.IsNullOrEmpty(DestFile) Then
                         'No valid destination filename, message already issued
-                        PrevError = False
+                        Success = False
                     ElseIf My.Computer.FileSystem.FileExists(DestFile) = True Then
                         If pDestFileOverwrite = False Then
                             If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -175,7 +174,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                                 MessageAdd2("Destination file already exists: " & DestFile)
                             End If
                             'False 
-                            PrevError = False
+                            Success = False
                         Else
                             'Try to DeleteFile
                             Try
@@ -194,7 +193,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                                     MessageAdd2("Destination file can not be deleted/overwritten: " & DestFile)
                                 End If
                                 'False 
-                                PrevError = False
+                                Success = False
                             End If
 
                         End If
@@ -202,7 +201,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                 End If
             End If
 
-            If PrevError Then
+            If Success Then
 
                 Dim LOCK1 As DocumentLock = Nothing
                 Dim TR1 As Transaction = Nothing
@@ -312,16 +311,16 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                             ' Schwechat and Lobau sources share this call;
                             ' transferModelspace_toGKM34 picks the reference points from
                             ' pCSCurrent.
-                            PrevError = transferModelspace_toGKM34(DBDest, TRDest)
+                            Success = transferModelspace_toGKM34(DBDest, TRDest)
                         ElseIf CSCurrent.ToUpper Like "ELVONIA-LOBAU*" AndAlso pCSDestination.ToUpper = "GK-M34 (M)" Then
-                            PrevError = transferModelspace_toGKM34(DBDest, TRDest)
+                            Success = transferModelspace_toGKM34(DBDest, TRDest)
                         ElseIf CSCurrent.ToUpper Like "BURGHAUSEN*" AndAlso pCSDestination.ToUpper = "DHDN/3 GK ZONE 4" Then
-                            PrevError = transferModelspace_toDHDN3GKZone4(DBDest, TRDest)
+                            Success = transferModelspace_toDHDN3GKZone4(DBDest, TRDest)
                         ElseIf pCSCurrent.ToUpper = "GK-M34 (M)" AndAlso pCSDestination.ToUpper Like "ELVONIA-SCHWECHAT-*" Then
                             ' Picks the West or Ost reference points from pCSDestination.
-                            PrevError = transferModelspace_toSchwechatWest(DBDest, TRDest)
+                            Success = transferModelspace_toSchwechatWest(DBDest, TRDest)
                         ElseIf pCSCurrent.ToUpper = "GK-M34 (M)" AndAlso pCSDestination.ToUpper Like "ELVONIA-LOBAU*" Then
-                            PrevError = transferModelspace_toLobau(DBDest, TRDest)
+                            Success = transferModelspace_toLobau(DBDest, TRDest)
                         Else
                             If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                                 MessageAdd2("Transformation von " & pCSCurrent & " zu " & pCSDestination & " noch nicht unterstützt, bitte Ingenieur Studio ALSAVEX kontaktieren.")
@@ -329,13 +328,13 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                                 MessageAdd2("Transformation from " & pCSCurrent & " to " & pCSDestination & " not supported yet, please contact Ingenieur Studio ALSAVEX.")
                             End If
                             'False 
-                            PrevError = False
+                            Success = False
                         End If
 
 
                         ' Only a transformed copy is committed and saved. The commit comes before
                         ' SaveAs, so the saved file contains the transformed copy.
-                        If PrevError Then
+                        If Success Then
                             TRDest.Commit()
                             TRDest.Dispose()
                             TRDest = Nothing
@@ -354,7 +353,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                             MessageAdd2("No objects found matching the filter criteria.")
                         End If
                         'False 
-                        PrevError = False
+                        Success = False
                     End If
 
 
@@ -366,7 +365,7 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                         MessageAdd2("Unknown error occured.", EXC)
                     End If
                     'False 
-                    PrevError = False
+                    Success = False
                 Finally
 
                     ' TR1 is only disposed, never committed, because the source drawing is only
@@ -413,10 +412,10 @@ Public Class AcScriptObjects_USERSPECOMV_TransformDrawings
                 MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly().GetName().Name & ").")
             End If
             'False 
-            PrevError = False
+            Success = False
         End If
 
-        Return PrevError
+        Return Success
 
     End Function
 
