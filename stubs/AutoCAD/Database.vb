@@ -185,14 +185,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
         End Sub
 
-        ''' <summary>Node 0 is this drawing; then one node per xref block, without a Database while unresolved.</summary>
+        ''' <summary>Node 0 is this drawing; then one node per xref block, with its status.</summary>
         Public Function GetHostDwgXrefGraph(ByVal includeGhosts As Boolean) As XrefGraph
             Dim graph As New XrefGraph
-            graph.Nodes.Add(New XrefGraphNode With {.Name = Path.GetFileNameWithoutExtension(Filename), .Database = Me})
+            graph.Nodes.Add(New XrefGraphNode With {.Name = Path.GetFileNameWithoutExtension(Filename)})
             For Each btr As BlockTableRecord In Xrefs
                 Dim status As XrefStatus = If(btr.XrefDatabase IsNot Nothing, XrefStatus.Resolved,
                     If(btr.GetBlockReferenceIds(True, True).Count = 0, XrefStatus.Unreferenced, XrefStatus.FileNotFound))
-                graph.Nodes.Add(New XrefGraphNode With {.Name = btr.Name, .Database = btr.XrefDatabase, .BlockTableRecordId = btr.ObjectId, .XrefStatus = status})
+                graph.Nodes.Add(New XrefGraphNode With {.Name = btr.Name, .BlockTableRecordId = btr.ObjectId, .XrefStatus = status})
             Next
             Return graph
         End Function

@@ -288,7 +288,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class XrefGraphNode
         Public Property Name As String
-        Public Property Database As Database
         Public Property BlockTableRecordId As ObjectId
         Public Property XrefStatus As XrefStatus
     End Class
